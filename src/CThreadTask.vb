@@ -541,7 +541,7 @@ Public Class CThreadTask
 
                         xLog.Save_Log("120AS입금등록", m_sDBName & ";" & sRow)
 
-                        ASInsert_Reception(sASCODE, dAmount, dDc, iType, sCharge, sBigo)
+                        ASInsert_Reception(sASCODE, dAmount, dDc, iType, sBigo, sCharge)
                         sMsg = "s"
                     Case "130", "140" ''위탁입고/출고 거래입력처리 2012.11.07
                         Dim sVal() As String
