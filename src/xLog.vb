@@ -19,10 +19,15 @@ Module xLog
         AppendLine(sTag & vbTab & sText)
     End Sub
 
+    '' 오늘의 로그 파일
+    Friend Function LogFile() As String
+        Return IO.Path.Combine(AppContext.BaseDirectory, Format(Now, "yyyyMMdd") & ".log")
+    End Function
+
     Private Sub AppendLine(ByVal sLine As String)
         Try
             SyncLock m_oLock
-                IO.File.AppendAllText(IO.Path.Combine(AppContext.BaseDirectory, Format(Now, "yyyyMMdd") & ".log"), Format(Now, "HH:mm:ss.fff") & vbTab & sLine & vbCrLf)
+                IO.File.AppendAllText(LogFile(), Format(Now, "HH:mm:ss.fff") & vbTab & sLine & vbCrLf)
             End SyncLock
         Catch
         End Try

@@ -66,6 +66,6 @@ Module Db
     End Function
 
     Public Function TodaysLog() As String
-        Return IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, Format(Now, "yyyyMMdd") & ".log"))
+        Return IO.File.ReadAllText(xLog.LogFile())
     End Function
 End Module
