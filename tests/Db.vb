@@ -7,9 +7,10 @@ Imports Xunit
 '' Each test starts on a fresh database (db/schema.sql) and sends its messages through doParsing, as the server does.
 Module Db
     Public Const ETX As String = Chr(3)
-    Public Const WebHost As String = "Server=webhost.example;Database=webhost;User ID=<DB_USER>;Password=<DB_PASSWORD>"
+    '' The connection strings as CThreadTask makes them (the web host's with the names that it gives).
+    Public ReadOnly WebHost As String = New MySQLDriverCS.MySQLConnectionString("webhost.example", "webhost", "<DB_USER>", "<DB_PASSWORD>").AsString
     Private ReadOnly m_oSettings As Global.ServerSocket2Cust.My.MySettings = Global.ServerSocket2Cust.My.MySettings.Default
-    Private ReadOnly m_sShop As String = $"Server={m_oSettings.db_host};Database={m_oSettings.db_name};User ID={m_oSettings.db_user};Password={m_oSettings.db_pwd};ConvertZeroDateTime=true"
+    Private ReadOnly m_sShop As String = New MySQLDriverCS.MySQLConnectionString(m_oSettings.db_host, m_oSettings.db_name, m_oSettings.db_user, m_oSettings.db_pwd).AsString
 
     '' The schema, user U1 (office 1), customer C1 and product P1 (both taxmode 1), 100 of P1 in store 1, then aSQL; a new session.
     Public Function Fresh(ParamArray aSQL() As String) As CThreadTask
