@@ -689,9 +689,9 @@ Public Class CThreadTask
         Try
             sSQL = ""
             sSQL = sSQL & "DELETE FROM " & sGUBUN
-            sSQL = sSQL & " WHERE code = '" & sTradeNum & "' "
+            sSQL = sSQL & " WHERE code = @code "
 
-            If SQLExecute(sSQL) > 0 Then
+            If SQLExecute(sSQL, False, New Dictionary(Of String, Object) From {{"@code", sTradeNum}}) > 0 Then
                 sSQL = ""
                 sSQL = sSQL & "UPDATE customer SET "
                 sSQL = sSQL & sMoneyType & "=" & sMoneyType & " + " & dTotalMoney * (-1)
@@ -1118,32 +1118,32 @@ Public Class CThreadTask
             sSQL = sSQL & oCdoe
             sSQL = sSQL & ", '" & Format(Now, "yyyy-MM-dd") & "' "
             sSQL = sSQL & ", '0000-00-00' "
-            sSQL = sSQL & ", '" & cCode & "' "
+            sSQL = sSQL & ", @ccode "
             sSQL = sSQL & ", " & Price
             sSQL = sSQL & ", " & DC
             sSQL = sSQL & ", " & iCashType
             If iCashType = 5 Then
-                sSQL = sSQL & ", '" & sGubunCode & "' "
-                sSQL = sSQL & ", '" & sGubunName & "' "
+                sSQL = sSQL & ", @subcode "
+                sSQL = sSQL & ", @submemo "
                 sSQL = sSQL & ", " & fee
             ElseIf iCashType = 1 Then
                 sSQL = sSQL & ", '' "
                 sSQL = sSQL & ", '' "
                 sSQL = sSQL & ", 0 "
             ElseIf iCashType = 6 Then
-                sSQL = sSQL & ", '" & sGubunCode & "' "
-                sSQL = sSQL & ", '" & sGubunName & "' "
+                sSQL = sSQL & ", @subcode "
+                sSQL = sSQL & ", @submemo "
                 sSQL = sSQL & ", 0 "
             End If
-            sSQL = sSQL & ", '" & UserCode & "' "
-            sSQL = sSQL & ", '" & UserCode & "' "
-            sSQL = sSQL & ", '" & Memo & "' "
+            sSQL = sSQL & ", @ucode "
+            sSQL = sSQL & ", @ucode "
+            sSQL = sSQL & ", @memo "
             sSQL = sSQL & ", " & dSavePoint
             sSQL = sSQL & ", " & dUsePoint
             sSQL = sSQL & ", '" & Format(Now, "HHmm") & "' "
             sSQL = sSQL & ")"
 
-            If SQLExecute(sSQL) > 0 Then
+            If SQLExecute(sSQL, False, New Dictionary(Of String, Object) From {{"@ccode", cCode}, {"@subcode", sGubunCode}, {"@submemo", sGubunName}, {"@ucode", UserCode}, {"@memo", Memo}}) > 0 Then
                 Price2 = Val(Price) + Val(DC) + dUsePoint
                 If Price2 <> 0 Then
                     sSQL = ""
@@ -1688,28 +1688,30 @@ Public Class CThreadTask
         ProductUpdate = "s"
 
         Try
+            Dim oParams As New Dictionary(Of String, Object) From {{"@code", strData(0)}}
             sSQL = "update product_m set"
             sSQL = sSQL & " bcode='" & CnvSQLData(strData(1)) & "'"
             sSQL = sSQL & ",bcode2='" & CnvSQLData(strData(2)) & "'"
             sSQL = sSQL & ",lastmodify = '" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'"
 
             If strData.Length > 3 Then
-                sSQL = sSQL & ",packqnt=" & strData(6)
-                sSQL = sSQL & ",lastucode = '" & userCode & "'"
+                sSQL = sSQL & ",packqnt=@packqnt"
+                sSQL = sSQL & ",lastucode = @ucode"
+                oParams = New Dictionary(Of String, Object) From {{"@code", strData(0)}, {"@ocode", strData(3)}, {"@buyprice", strData(4)}, {"@saleprice", strData(5)}, {"@packqnt", strData(6)}, {"@ucode", userCode}}
             End If
-            sSQL = sSQL & " where code='" & strData(0) & "'"
+            sSQL = sSQL & " where code=@code"
 
-            SQLExecute(sSQL)
+            SQLExecute(sSQL, False, oParams)
 
             If strData.Length > 3 Then
                 sSQL = "update product_d set"
-                sSQL = sSQL & " saleprice=" & strData(5)
+                sSQL = sSQL & " saleprice=@saleprice"
                 If strData(4) <> "-1" Then
-                    sSQL = sSQL & ",buyprice=" & strData(4)
+                    sSQL = sSQL & ",buyprice=@buyprice"
                 End If
-                sSQL = sSQL & " where pcode='" & strData(0) & "'"
-                sSQL = sSQL & " and ocode=" & strData(3)
-                SQLExecute(sSQL)
+                sSQL = sSQL & " where pcode=@code"
+                sSQL = sSQL & " and ocode=@ocode"
+                SQLExecute(sSQL, False, oParams)
             End If
 
         Catch ex As Exception
@@ -2530,13 +2532,18 @@ Public Class CThreadTask
         CloseObj(m_oConn)
     End Sub
 
-    Private Function SQLExecute(ByRef sSql As String, Optional ByVal bGetLastInsertID As Boolean = False) As Integer
+    Private Function SQLExecute(ByRef sSql As String, Optional ByVal bGetLastInsertID As Boolean = False, Optional ByVal oParams As Dictionary(Of String, Object) = Nothing) As Integer
         Dim oCmd As MySQLCommand
         Dim oDR As MySQLDataReader
 
         Try
             DBInit(m_sDBHost, m_sDBUser, DB_PWD, m_sDBName)
             oCmd = New MySQLCommand(sSql, m_oConn)
+            If oParams IsNot Nothing Then
+                For Each oParam In oParams
+                    oCmd.Parameters.Add(oParam.Key, oParam.Value)
+                Next
+            End If
             SQLExecute = oCmd.ExecuteNonQuery()
 
             If bGetLastInsertID = True AndAlso SQLExecute > 0 Then
@@ -2630,8 +2637,12 @@ Public Class CThreadTask
 
         sSQL = ""
         Try
-            sSQL = "UPDATE receive SET sign_nid = " & nSignNID & " WHERE code in (" & sRecvCodes & ")"
-            If SQLExecute(sSQL) <> 0 Then
+            Dim oParams As New Dictionary(Of String, Object)
+            For Each sCode In Split(sRecvCodes, ",")
+                oParams.Add("@code" & oParams.Count, sCode)
+            Next
+            sSQL = "UPDATE receive SET sign_nid = " & nSignNID & " WHERE code in (" & String.Join(",", oParams.Keys) & ")"
+            If SQLExecute(sSQL, False, oParams) <> 0 Then
                 RecvSignUpdate = True
             End If
 

@@ -46,6 +46,8 @@ Public Class MySQLCommand
     Private ReadOnly m_oConn As MySQLConnection
 
     Public Property CommandText As String
+    '' Values for the @names in CommandText.
+    Public ReadOnly Property Parameters As New Dictionary(Of String, Object)
 
     Public Sub New(ByVal sSQL As String, ByVal oConn As MySQLConnection)
         CommandText = sSQL
@@ -53,7 +55,7 @@ Public Class MySQLCommand
     End Sub
 
     Public Function ExecuteNonQuery() As Integer
-        Using oCmd As New MySqlConnector.MySqlCommand(CommandText, m_oConn.Connection)
+        Using oCmd = NewCommand()
             Return oCmd.ExecuteNonQuery()
         End Using
     End Function
@@ -64,7 +66,7 @@ Public Class MySQLCommand
 
     Public Function ExecuteReader(ByVal eBehavior As CommandBehavior) As MySQLDataReader
         Dim oResult As New MySQLDataReader(If(eBehavior.HasFlag(CommandBehavior.CloseConnection), m_oConn, Nothing))
-        Using oCmd As New MySqlConnector.MySqlCommand(CommandText, m_oConn.Connection)
+        Using oCmd = NewCommand()
             Using oDR = oCmd.ExecuteReader(eBehavior And Not CommandBehavior.CloseConnection)
                 For i = 0 To oDR.FieldCount - 1
                     oResult.Names.Add(oDR.GetName(i))
@@ -77,6 +79,14 @@ Public Class MySQLCommand
             End Using
         End Using
         Return oResult
+    End Function
+
+    Private Function NewCommand() As MySqlConnector.MySqlCommand
+        Dim oCmd As New MySqlConnector.MySqlCommand(CommandText, m_oConn.Connection)
+        For Each oParam In Parameters
+            oCmd.Parameters.AddWithValue(oParam.Key, oParam.Value)
+        Next
+        Return oCmd
     End Function
 End Class
 
