@@ -1130,7 +1130,7 @@ Public Class CThreadTask
                 sSQL = sSQL & ", '' "
                 sSQL = sSQL & ", '' "
                 sSQL = sSQL & ", 0 "
-            ElseIf iCashType = 6 Then
+            Else
                 sSQL = sSQL & ", @subcode "
                 sSQL = sSQL & ", @submemo "
                 sSQL = sSQL & ", 0 "

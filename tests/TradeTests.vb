@@ -100,8 +100,9 @@ Public Class TradeTests
         Dim oTask = Fresh("INSERT INTO crcard VALUES (7, 2.5)", "UPDATE customer SET curn_baln_sale = 10000, curnpoint = 100")
         Assert.Equal("s" & ETX, Ask(oTask, "006", 0, Row(1, "C1", 1000, 100, "paid", 5, 7, "VISA", 30, 20)))
         Assert.Equal("s" & ETX, Ask(oTask, "006", 0, Row(1, "C1", 500, 0, "Kim's cash", 1, "", "", 0, 0)))
-        Assert.Equal("C1|1000|100|5|7|VISA|25|paid|30|20;C1|500|0|1|||0|Kim's cash|0|0",
+        Assert.Equal("s" & ETX, Ask(oTask, "006", 0, Row(1, "C1", 300, 0, "transfer", 2, 3, "KB", 0, 0)))
+        Assert.Equal("C1|1000|100|5|7|VISA|25|paid|30|20;C1|500|0|1|||0|Kim's cash|0|0;C1|300|0|2|3|KB|0|transfer|0|0",
                      Rows("SELECT ccode, amount, dc, type, subcode, subMemo, fee, bigo, savepoint, usepoint FROM receive ORDER BY code"))
-        Assert.Equal("8380|110", Rows("SELECT curn_baln_sale, curnpoint FROM customer"))
+        Assert.Equal("8080|110", Rows("SELECT curn_baln_sale, curnpoint FROM customer"))
     End Sub
 End Class
