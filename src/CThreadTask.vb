@@ -2423,8 +2423,6 @@ Public Class CThreadTask
 
     Private Function GetRecordset(ByRef oDR As MySQLDataReader, ByRef sSql As String) As Boolean
         Dim oCmd As MySQLCommand
-        Dim oDR2 As MySQLDataReader = Nothing
-        Dim sLogParam As String = ""
         Dim sSQLLOG As String
         Dim iPos As Integer
 
@@ -2443,18 +2441,7 @@ Public Class CThreadTask
             End If
             oCmd = New MySQLCommand(sSQLLOG, m_oConn)
             oDR = oCmd.ExecuteReader(CommandBehavior.CloseConnection)
-            oDR2 = oCmd.ExecuteReader(CommandBehavior.SingleRow)
-
-            If oDR2.Read() Then
-                Dim i As Integer
-                For i = 0 To oDR2.FieldCount - 1
-                    sLogParam = sLogParam & oDR2(i).ToString & vbTab
-                Next
-            Else
-                sLogParam = "No Result! "
-            End If
-            oDR2.Close()
-            xLog.Save_Log_SQL(sSQLLOG & " -> " & sLogParam & " <" & m_sDBName & "/" & m_sDBHost & ">", clNo & ":" & clSEQ.ToString)
+            xLog.Save_Log_SQL(sSQLLOG & " <" & m_sDBName & "/" & m_sDBHost & ">", clNo & ":" & clSEQ.ToString)
 
             DBTerminate(m_oConn)
             GetRecordset = True

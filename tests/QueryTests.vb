@@ -28,6 +28,8 @@ Public Class QueryTests
         Dim oTask = Fresh()
         Assert.Equal("s" & ETX, Ask(oTask, "005", 0, "UPDATE invn_real SET qnt = 7 WHERE pcode = 'P1'"))
         Assert.Equal("7", Rows("SELECT qnt FROM invn_real"))
+        Ask(oTask, "005", 0, "UPDATE invn_real SET qnt = qnt + 1")
+        Assert.Equal("8", Rows("SELECT qnt FROM invn_real"))
         Assert.Equal("e" & ETX, Ask(oTask, "005", 0, "UPDATE nowhere SET qnt = 7"))
     End Sub
 
