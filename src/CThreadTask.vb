@@ -999,7 +999,6 @@ Public Class CThreadTask
                 sSQL = sSQL & " AND ocode = " & iOcode
                 sSQL = sSQL & " AND scode = " & iScode
                 sSQL = sSQL & " AND dealdate = '" & sSdate & "' "
-                sSQL = sSQL & " AND dealtime = '" & Format(Now, "HHmm") & "'"
                 If SQLExecute(sSQL) <> 0 Then
                 End If
             End If

@@ -73,9 +73,13 @@ Public Class MasterTests
     End Sub
 
     <Fact>
-    Sub ConsignStockCount150()
-        Assert.Equal("s" & ETX, Ask(Fresh(), "150", 0, Row(1, "2026-12-16", 1, 2, "P1", 7, 0)))
+    Sub ConsignStockCount150InsertsThenUpdatesInALaterMinute()
+        Dim oTask = Fresh()
+        Assert.Equal("s" & ETX, Ask(oTask, "150", 0, Row(1, "2026-12-16", 1, 2, "P1", 7, 0)))
         Assert.Equal("2026-12-16|1|2|P1|7", Rows("SELECT DATE_FORMAT(dealdate, '%Y-%m-%d'), ocode, scode, pcode, qnt FROM Consign_chk"))
+        Exec("UPDATE Consign_chk SET dealtime = ''")
+        Assert.Equal("s" & ETX, Ask(oTask, "150", 0, Row(2, "2026-12-16", 1, 2, "P1", 3, 7)))
+        Assert.Equal("10", Rows("SELECT qnt FROM Consign_chk"))
     End Sub
 
     <Fact>
