@@ -127,7 +127,10 @@ Public Class CThreadTask
                             For k = 0 To sVal.Length - 1
                                 sField(k) = sVal(k)
                             Next
-                            InsertDataField(iRow, sBuySaleDate, sField, sDeallistNo)
+                            If InsertDataField(iRow, sBuySaleDate, sField, sDeallistNo) = False Then
+                                sMsg = "f"
+                                Exit For
+                            End If
                             sMsg = "s"
                         Next
                     Case "203" ''반품,환입등록 
@@ -149,8 +152,11 @@ Public Class CThreadTask
                             sDeallistNo = sField(16)
                         End If
 
-                        InsertDataField(iRow, sBuySaleDate, sField, sDeallistNo)
-                        sMsg = sDeallistNo
+                        If InsertDataField(iRow, sBuySaleDate, sField, sDeallistNo) = True Then
+                            sMsg = sDeallistNo
+                        Else
+                            sMsg = "f"
+                        End If
                     Case "303" ''반품,환입등록 
                         Dim sField(17) As String
                         Dim sTrade() As String = sRow.Split(vbCr)
@@ -164,7 +170,10 @@ Public Class CThreadTask
                                     sField(k) = sVal(k)
                                 Next
                                 sDeallistNo = sField(16)
-                                InsertDataField(iRow, sBuySaleDate, sField, sDeallistNo)
+                                If InsertDataField(iRow, sBuySaleDate, sField, sDeallistNo) = False Then
+                                    sMsg = "f"
+                                    Exit For
+                                End If
                                 sMsg = "s"
                             End If
                         Next
@@ -1751,7 +1760,7 @@ Public Class CThreadTask
 
     End Function
 
-    Private Sub InsertDataField(ByVal BuySaleGu As String, ByVal UserCode As String, ByRef sValue() As String, ByVal sDealNo As String)
+    Private Function InsertDataField(ByVal BuySaleGu As String, ByVal UserCode As String, ByRef sValue() As String, ByVal sDealNo As String) As Boolean
         Dim sBuySaleDate As String = Format(Now, "yyyy-MM-dd")
         Dim now_time As String = Format(Now, "HHmmss")
         Dim sSQL As String
@@ -1880,6 +1889,7 @@ Public Class CThreadTask
             dTotalSaleAmount = dSale + dTax - dAmount
 
             If SQLExecute(sSQL) > 0 Then
+                InsertDataField = True
                 Call Reprice(sCcode, dTotalSaleAmount, BuySaleGu)
 
                 bSetProdChekcSkip = False
@@ -1908,7 +1918,7 @@ Public Class CThreadTask
         Catch ex As Exception
             xLog.Save_Log_Exception(ex, "[" & clNo & ":" & clSEQ.ToString & "]")
         End Try
-    End Sub
+    End Function
 
     Private Function AutoMakingSetProd_SaveSQL(ByVal sDate As String, ByVal PCode As String, ByVal fQnt As Double, ByVal sCode As Integer, ByVal OCode As Integer) As Boolean
         Dim dBaseQnt As Double

@@ -8,6 +8,7 @@ Public Class TradeTests
         Dim oTask = Fresh("INSERT INTO options VALUES ('PDA-R자동거래번호', '1')")
         Assert.Equal("s" & ETX, Ask(oTask, "003", 2, Trade(2, 1100, nSpec:=1)))
         Assert.Equal("s" & ETX, Ask(oTask, "103", 2, Trade(3, 1200, dDC:=100, nSpec:=1)))
+        Assert.Equal("f" & ETX, Ask(oTask, "103", 2, Row(0, "Prod", "Std", 0, 0, 1, "abc", 1, 0, "C1", "P1", 0, 0, 0, "", 0, "")))
         Dim sDeal = m_sDay & "0001U1"
         Assert.Equal($"{m_sDay}0001U1|2|1100|2000|200|0|2200|{sDeal};{m_sDay}0002U1|3|1200|3273|327|100|3500|{sDeal}",
                      Rows("SELECT code, qnt, price, amount, tax, dc, total, deallistno FROM sale ORDER BY code"))
