@@ -2167,7 +2167,7 @@ Public Class CThreadTask
         sSQL = sSQL & ", '" & UserCode & "' "
         sSQL = sSQL & " )"
 
-        If SQLExecute(sSQL, True) <> 0 Then
+        If SQLExecute(sSQL, True) > 0 Then
             MasterSave = m_nLastInsertID
         End If
     End Function
@@ -2615,7 +2615,7 @@ Public Class CThreadTask
         Try
             sSQL = "INSERT INTO sign_img(sign, uptime) VALUES('" & sSignImg & "', NOW())"
 
-            If SQLExecute(sSQL, True) <> 0 Then
+            If SQLExecute(sSQL, True) > 0 Then
                 nSignNID = m_nLastInsertID
             End If
 
@@ -2638,7 +2638,7 @@ Public Class CThreadTask
                 oParams.Add("@code" & oParams.Count, sCode)
             Next
             sSQL = "UPDATE receive SET sign_nid = " & nSignNID & " WHERE code in (" & String.Join(",", oParams.Keys) & ")"
-            If SQLExecute(sSQL, False, oParams) <> 0 Then
+            If SQLExecute(sSQL, False, oParams) > 0 Then
                 RecvSignUpdate = True
             End If
 

@@ -70,6 +70,7 @@ Public Class TradeTests
     Sub OrderMaster104AnswersTheNumberThatOrderLines204Use()
         Dim oTask = Fresh()
         Assert.Equal("1" & ETX, Ask(oTask, "104", 1, Order(4, 500)))
+        Assert.Equal("0" & ETX, Ask(oTask, "104", 1, Order(4, 500).Replace("2026-12-01", "2026-02-30")))
         Assert.Equal("s" & ETX, Ask(oTask, "204", 1, Order(4, 500) & vbTab & "1", Order(2, 300) & vbTab & "1"))
         Assert.Equal("1|1|4;1|2|2", Rows("SELECT ordno, seq, ordqnt FROM ordbook_d ORDER BY seq"))
     End Sub
