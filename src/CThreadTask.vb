@@ -1244,6 +1244,7 @@ Public Class CThreadTask
                 If GetRecordset(oDR, sSQL) = True Then
                     oDR.Read()
                     If oDR("taxmode").ToString = "0" Then
+                        oDR.Close()
                         Exit Function
                     End If
                     oDR.Close()
@@ -2163,7 +2164,7 @@ Public Class CThreadTask
         sSQL = sSQL & ", '" & ccode & "' "
         sSQL = sSQL & ", '" & sOrdDate & "' "
         sSQL = sSQL & ", '" & sDelDate & "' "
-        sSQL = sSQL & ", '" & Format(Now, "yyMMddhhmm") & "' "
+        sSQL = sSQL & ", '" & Format(Now, "yyMMddHHmm") & "' "
         sSQL = sSQL & ", '" & UserCode & "' "
         sSQL = sSQL & " )"
 
