@@ -8,7 +8,7 @@ Public Class CThreadTask
     Private m_sDBHost As String = My.Settings.db_host
     Private m_sDBName As String = My.Settings.db_name
     Private m_sDBUser As String = My.Settings.db_user
-    Private DB_PWD As String = My.Settings.db_pwd
+    Private m_sDBPwd As String = My.Settings.db_pwd
     Private m_nLastInsertID As Long
     Private clNo As String = ""
     Private clSEQ As Long
@@ -35,7 +35,7 @@ Public Class CThreadTask
         sRow = ""
         Dim sMsg As String = ""
 
-        Dim sBuySaleDate As String = ""
+        Dim sUserCode As String = ""
         sReturn = ""
         clSEQ = nSEQ
 
@@ -48,8 +48,8 @@ Public Class CThreadTask
                 colData = rowData(0).Split(vbTab)
 
                 ULoc = colData(0)
-                sBuySaleDate = ""
-                sBuySaleDate = colData(1)
+                sUserCode = ""
+                sUserCode = colData(1)
                 sCmdNum = ""
                 sCmdNum = colData(2)
                 iRow = Val(colData(3)) - 1
@@ -114,7 +114,7 @@ Public Class CThreadTask
 
                             If GetOptionValue("PDA-R자동거래번호") = "1" Then
                                 If sCmdNum = "003" Then
-                                    sDeallistNo = CreateNewDeallistNo(sBuySaleDate)
+                                    sDeallistNo = CreateNewDeallistNo(sUserCode)
                                     m_sDealNo = sDeallistNo
                                 Else
                                     sDeallistNo = m_sDealNo
@@ -127,7 +127,7 @@ Public Class CThreadTask
                             For k = 0 To sVal.Length - 1
                                 sField(k) = sVal(k)
                             Next
-                            If InsertDataField(iRow, sBuySaleDate, sField, sDeallistNo) = False Then
+                            If InsertDataField(iRow, sUserCode, sField, sDeallistNo) = False Then
                                 sMsg = "f"
                                 Exit For
                             End If
@@ -146,13 +146,13 @@ Public Class CThreadTask
                         Next
 
                         If GetOptionValue("PDA-R자동거래번호") = "1" Then
-                            sDeallistNo = CreateNewDeallistNo(sBuySaleDate)
+                            sDeallistNo = CreateNewDeallistNo(sUserCode)
                             m_sDealNo = sDeallistNo
                         Else
                             sDeallistNo = sField(16)
                         End If
 
-                        If InsertDataField(iRow, sBuySaleDate, sField, sDeallistNo) = True Then
+                        If InsertDataField(iRow, sUserCode, sField, sDeallistNo) = True Then
                             sMsg = sDeallistNo
                         Else
                             sMsg = "f"
@@ -170,7 +170,7 @@ Public Class CThreadTask
                                     sField(k) = sVal(k)
                                 Next
                                 sDeallistNo = sField(16)
-                                If InsertDataField(iRow, sBuySaleDate, sField, sDeallistNo) = False Then
+                                If InsertDataField(iRow, sUserCode, sField, sDeallistNo) = False Then
                                     sMsg = "f"
                                     Exit For
                                 End If
@@ -189,9 +189,9 @@ Public Class CThreadTask
                                 sField(k) = sVal(k)
                             Next
                             If j = 0 Then
-                                OrderNo = MasterSave(sBuySaleDate, sField)
+                                OrderNo = MasterSave(sUserCode, sField)
                             End If
-                            SlaveSave(sBuySaleDate, sField, OrderNo)
+                            SlaveSave(sUserCode, sField, OrderNo)
                         Next
                         sMsg = "s"
                     Case "104" ''주문 마스터 등록
@@ -203,7 +203,7 @@ Public Class CThreadTask
                         For k = 0 To sVal.Length - 1
                             sField(k) = sVal(k)
                         Next
-                        OrderNo = MasterSave(sBuySaleDate, sField)
+                        OrderNo = MasterSave(sUserCode, sField)
                         sMsg = OrderNo.ToString
                     Case "204" ''주문등록 
                         Dim sField(14) As String
@@ -216,7 +216,7 @@ Public Class CThreadTask
                                 sField(k) = sVal(k)
                             Next
                             OrderNo = sField(14)
-                            SlaveSave(sBuySaleDate, sField, OrderNo)
+                            SlaveSave(sUserCode, sField, OrderNo)
                         Next
                         sMsg = "s"
                     Case "005" ''수정삭제 
@@ -231,8 +231,8 @@ Public Class CThreadTask
 
                     Case "006" ''입금등록 
                         Dim sField(10) As String
-                        Dim oCode As Long
-                        Dim Dealdate As String
+                        Dim nOcode As Long
+                        Dim sCcode As String
                         Dim Price As Double
                         Dim DC As Double
                         Dim Memo As String
@@ -247,8 +247,8 @@ Public Class CThreadTask
                         sRow = Replace(sRow, vbCr, "")
 
                         sField = sRow.Split(vbTab)
-                        oCode = Val(sField(0))
-                        Dealdate = sField(1)
+                        nOcode = Val(sField(0))
+                        sCcode = sField(1)
                         Price = Val(sField(2))
                         DC = Val(sField(3))
                         Memo = sField(4)
@@ -257,7 +257,7 @@ Public Class CThreadTask
                         sGubunName = sField(7)
                         dSavePoint = Val(sField(8))
                         dUsePoint = Val(sField(9))
-                        userCode = sBuySaleDate
+                        userCode = sUserCode
 
                         If iCashType = 5 Then ''카드- 카드 수수료 처리루틴 추가 211126
                             dFee = Val(GetFee(sGubunCode)) ''카드 수수료를 가져온다
@@ -265,7 +265,7 @@ Public Class CThreadTask
 
                         xLog.Save_Log("006입금등록", m_sDBName & ";" & sRow & "###")
 
-                        Call Insert_Reception(oCode, Dealdate, Price, DC, Memo, iCashType, sGubunCode, sGubunName, dSavePoint, dUsePoint, dFee, userCode)
+                        Call Insert_Reception(nOcode, sCcode, Price, DC, Memo, iCashType, sGubunCode, sGubunName, dSavePoint, dUsePoint, dFee, userCode)
                         sMsg = "s"
                     Case "007" ''재고실사 
                         Dim sField(6) As String
@@ -303,7 +303,7 @@ Public Class CThreadTask
                         Dim dG_Qnt As Double
                         Dim iIpStore As Integer
                         Dim iCulStore As Integer
-                        Dim g_sUsercode As String
+                        Dim sRegUser As String
                         Dim dPrice As Double
                         Dim iGubun As Integer
                         Dim dBoxQnt As Double
@@ -322,7 +322,7 @@ Public Class CThreadTask
                         sPcode = sField(5).ToString
                         dQnt = Val(sField(6).ToString)
                         dG_Qnt = Val(sField(7).ToString)
-                        g_sUsercode = sField(8).ToString
+                        sRegUser = sField(8).ToString
                         dPrice = Val(sField(9).ToString)
 
                         If sField.Length >= 11 Then
@@ -348,7 +348,7 @@ Public Class CThreadTask
                         Else
                             xLog.Save_Log("009재고이동계획", m_sDBName & ";" & sRow & "###")
                         End If
-                        Call MoveDataEntry(sCCODE, iCulOffice, iCulStore, iIpOffice, iIpStore, sPcode, dBoxQnt, dG_BoxQnt, dPicQnt, dG_PicQnt, dQnt, dG_Qnt, g_sUsercode, dPrice, iGubun)
+                        Call MoveDataEntry(sCCODE, iCulOffice, iCulStore, iIpOffice, iIpStore, sPcode, dBoxQnt, dG_BoxQnt, dPicQnt, dG_PicQnt, dQnt, dG_Qnt, sRegUser, dPrice, iGubun)
                         sMsg = "s"
                     Case "020" ''신규거래처등록 
                         Dim sField(16) As String
@@ -392,7 +392,7 @@ Public Class CThreadTask
 
                         xLog.Save_Log("020신규거래처등록", m_sDBName & ";" & sRow)
 
-                        sMsg = NewCusEntry(nPart, nTax, sCompCode, sCompName, sCeoname, sCompsn, sTelno1, sFax, sHPNo, sZipCode, sAddr1, sAddr2, sStatus, sItem, sEmail, sBigo, nOCODE, sBuySaleDate)
+                        sMsg = NewCusEntry(nPart, nTax, sCompCode, sCompName, sCeoname, sCompsn, sTelno1, sFax, sHPNo, sZipCode, sAddr1, sAddr2, sStatus, sItem, sEmail, sBigo, nOCODE, sUserCode)
                     Case "021" ''신규상품등록 
                         Dim sField(12) As String
                         Dim sBunrugu As String
@@ -436,7 +436,7 @@ Public Class CThreadTask
                         strData = sRow.Split(vbTab)
 
                         xLog.Save_Log("022상품수정", m_sDBName & ";" & sRow)
-                        sMsg = ProductUpdate(strData, sBuySaleDate)
+                        sMsg = ProductUpdate(strData, sUserCode)
                     Case "023" ''거래처수정 
                         Dim strData() As String
 
@@ -496,20 +496,20 @@ Public Class CThreadTask
                     Case "040"
                         ''선택취소
                         Dim sField(2) As String
-                        Dim M_Code As Long
-                        Dim cCharge As String
-                        Dim M_Gubun As String
+                        Dim nAScode As Long
+                        Dim sCharge As String
+                        Dim sGubun As String
 
                         sRow = Replace(sRow, vbCr, "")
                         sField = sRow.Split(vbTab)
 
-                        M_Code = Val(sField(0))
-                        cCharge = sField(1)
-                        M_Gubun = sField(2)
+                        nAScode = Val(sField(0))
+                        sCharge = sField(1)
+                        sGubun = sField(2)
 
                         xLog.Save_Log("040선택취소", m_sDBName & ";" & sRow)
 
-                        Call AS_Chois(M_Code, cCharge, M_Gubun)
+                        Call AS_Chois(nAScode, sCharge, sGubun)
                         sMsg = "s"
                     Case "110" ''AS입고  처리등록 2012.07.12
                         Dim sField(7) As String
@@ -524,7 +524,7 @@ Public Class CThreadTask
                             For k = 0 To 7
                                 sField(k) = sUnit(k)
                             Next
-                            ASInsertDataField(iRow, sBuySaleDate, sField)
+                            ASInsertDataField(iRow, sUserCode, sField)
                         Next
                         sMsg = "s"
                     Case "120"
@@ -592,7 +592,7 @@ Public Class CThreadTask
                             sCcode = sUnit(12).ToString
                             sPcode = sUnit(13).ToString
                             sBigo = sUnit(16).ToString
-                            g_sUsercode = sBuySaleDate
+                            g_sUsercode = sUserCode
 
                             If (sCmdNum = "130") Then
                                 ConsignAddDataEntry(iCulOffice, iCulStore, iIpOffice, iIpStore, sPcode, dBoxQnt, dPiceQnt, dQnt, g_sUsercode, dPrice, sCcode, dFee, sBigo)
@@ -833,7 +833,7 @@ Public Class CThreadTask
         End Try
 
     End Function
-    Private Sub MoveDataEntry(ByVal sGubun As String, ByVal iCulOffice As Integer, ByVal iCulStore As Integer, ByVal iIpOffice As Integer, ByVal iIpStore As Integer, ByVal pcode As String, ByVal pBoxqnt As Double, ByVal g_pBoxqnt As Double, ByVal pPiceqnt As Double, ByVal g_pPiceqnt As Double, ByVal pqut As Double, ByVal g_pQut As Double, ByVal g_sUsercode As String, ByVal pPrice As Double, ByVal iGubun As Integer)
+    Private Sub MoveDataEntry(ByVal sGubun As String, ByVal iCulOffice As Integer, ByVal iCulStore As Integer, ByVal iIpOffice As Integer, ByVal iIpStore As Integer, ByVal pcode As String, ByVal pBoxqnt As Double, ByVal g_pBoxqnt As Double, ByVal pPiceqnt As Double, ByVal g_pPiceqnt As Double, ByVal pqut As Double, ByVal g_pQut As Double, ByVal sUserCode As String, ByVal pPrice As Double, ByVal iGubun As Integer)
         Dim sSQL As String
         Dim sTblNM As String
 
@@ -862,7 +862,7 @@ Public Class CThreadTask
                 sSQL = sSQL & ", " & pqut
                 sSQL = sSQL & ", " & pPrice
                 sSQL = sSQL & ", '" & Format(Today, "yyyy-MM-dd") & "' "
-                sSQL = sSQL & ", '" & g_sUsercode & "' "
+                sSQL = sSQL & ", '" & sUserCode & "' "
                 If iGubun = 0 Then
                     sSQL = sSQL & ", 1"
                 Else
@@ -882,7 +882,7 @@ Public Class CThreadTask
                 sSQL = sSQL & " AND scode_i = " & iIpStore
                 sSQL = sSQL & " AND pcode = '" & pcode & "' "
                 sSQL = sSQL & " AND dealdate = '" & Format(Today, "yyyy-MM-dd") & "' "
-                sSQL = sSQL & " AND regucode = '" & g_sUsercode & "' "
+                sSQL = sSQL & " AND regucode = '" & sUserCode & "' "
                 SQLExecute(sSQL)
             End If
 
@@ -898,7 +898,7 @@ Public Class CThreadTask
 
     End Sub
 
-    Private Sub ConsignAddDataEntry(ByVal iCulOffice As Integer, ByVal iCulStore As Integer, ByVal iIpOffice As Integer, ByVal iIpStore As Integer, ByVal pcode As String, ByVal pBoxqnt As Double, ByVal pPiceqnt As Double, ByVal pqut As Double, ByVal g_sUsercode As String, ByVal pPrice As Double, ByVal ccode As String, ByVal pFee As Double, ByVal bigo As String)
+    Private Sub ConsignAddDataEntry(ByVal iCulOffice As Integer, ByVal iCulStore As Integer, ByVal iIpOffice As Integer, ByVal iIpStore As Integer, ByVal pcode As String, ByVal pBoxqnt As Double, ByVal pPiceqnt As Double, ByVal pqut As Double, ByVal sUserCode As String, ByVal pPrice As Double, ByVal ccode As String, ByVal pFee As Double, ByVal bigo As String)
         Dim sSQL As String
         Dim sUNum As String
 
@@ -920,7 +920,7 @@ Public Class CThreadTask
             sSQL = sSQL & ", " & pqut
             sSQL = sSQL & ", " & pPrice
             sSQL = sSQL & ", '" & Format(Today, "yyyy-MM-dd") & "' "
-            sSQL = sSQL & ", '" & g_sUsercode & "' "
+            sSQL = sSQL & ", '" & sUserCode & "' "
             sSQL = sSQL & ", 1"
             sSQL = sSQL & ", '" & ccode & "' "
             sSQL = sSQL & ", " & pFee
@@ -942,7 +942,7 @@ Public Class CThreadTask
     End Sub
 
 
-    Private Sub ConsignSaleDataEntry(ByVal iCulOffice As Integer, ByVal iCulStore As Integer, ByVal iIpOffice As Integer, ByVal iIpStore As Integer, ByVal pcode As String, ByVal pBoxqnt As Double, ByVal pPiceqnt As Double, ByVal pqut As Double, ByVal g_sUsercode As String, ByVal pPrice As Double, ByVal ccode As String, ByVal pFee As Double, ByVal bigo As String)
+    Private Sub ConsignSaleDataEntry(ByVal iCulOffice As Integer, ByVal iCulStore As Integer, ByVal iIpOffice As Integer, ByVal iIpStore As Integer, ByVal pcode As String, ByVal pBoxqnt As Double, ByVal pPiceqnt As Double, ByVal pqut As Double, ByVal sUserCode As String, ByVal pPrice As Double, ByVal ccode As String, ByVal pFee As Double, ByVal bigo As String)
         Dim sSQL As String
         Dim sUNum As String
 
@@ -967,7 +967,7 @@ Public Class CThreadTask
             sSQL = sSQL & ", " & iCulStore
             sSQL = sSQL & ", " & iIpStore
             sSQL = sSQL & ", '" & Format(Today, "yyyy-MM-dd") & "' "
-            sSQL = sSQL & ", '" & g_sUsercode & "' "
+            sSQL = sSQL & ", '" & sUserCode & "' "
             sSQL = sSQL & ",'" & Format(Now, "HHmm") & "'"
             sSQL = sSQL & " ) "
             SQLExecute(sSQL)
@@ -1108,7 +1108,7 @@ Public Class CThreadTask
 
 
     End Sub
-    Private Sub Insert_Reception(ByVal oCdoe As Long, ByVal cCode As String, ByVal Price As Double, ByVal DC As Double, ByVal Memo As String, ByVal iCashType As Integer, ByVal sGubunCode As String, ByVal sGubunName As String, ByVal dSavePoint As Double, ByVal dUsePoint As Double, ByVal dFee As Double, ByVal UserCode As String)
+    Private Sub Insert_Reception(ByVal nOcode As Long, ByVal cCode As String, ByVal Price As Double, ByVal DC As Double, ByVal Memo As String, ByVal iCashType As Integer, ByVal sGubunCode As String, ByVal sGubunName As String, ByVal dSavePoint As Double, ByVal dUsePoint As Double, ByVal dFee As Double, ByVal UserCode As String)
         Dim sSQL As String
         Dim Price2 As Double
         Dim fee As Double
@@ -1123,7 +1123,7 @@ Public Class CThreadTask
             sSQL = sSQL & " (ocode, dealdate, expiredate, ccode, amount, dc, type, subcode, subMemo, fee, charge, regucode, bigo, savepoint, usepoint, dealtime)"
             sSQL = sSQL & " VALUES"
             sSQL = sSQL & " ("
-            sSQL = sSQL & oCdoe
+            sSQL = sSQL & nOcode
             sSQL = sSQL & ", '" & Format(Now, "yyyy-MM-dd") & "' "
             sSQL = sSQL & ", '0000-00-00' "
             sSQL = sSQL & ", @ccode "
@@ -1291,8 +1291,8 @@ Public Class CThreadTask
         Dim iRow As Integer
         Dim CCode As String
 
-        Dim cOcode As Integer
-        Dim cScode As Integer
+        Dim nTypeCode1 As Integer
+        Dim nTypeCode2 As Integer
         Dim lcode As Long
         Dim pcode As String
         Dim sBigo As String
@@ -1301,8 +1301,8 @@ Public Class CThreadTask
 
         lcode = Val(sValue(0))
         pcode = sValue(1)
-        cOcode = IIf(Val(sValue(2)) = 0, 2, Val(sValue(2)))
-        cScode = IIf(Val(sValue(3)) = 0, 3, Val(sValue(3)))
+        nTypeCode1 = IIf(Val(sValue(2)) = 0, 2, Val(sValue(2)))
+        nTypeCode2 = IIf(Val(sValue(3)) = 0, 3, Val(sValue(3)))
         dCTAmount = Val(sValue(4))
         bfree = Val(sValue(5))
         CCode = sValue(6)
@@ -1321,8 +1321,8 @@ Public Class CThreadTask
         sSQL = sSQL & lcode
         sSQL = sSQL & ", " & iRow
         sSQL = sSQL & ",'" & pcode & "'"
-        sSQL = sSQL & ", " & cOcode
-        sSQL = sSQL & ", " & cScode
+        sSQL = sSQL & ", " & nTypeCode1
+        sSQL = sSQL & ", " & nTypeCode2
         sSQL = sSQL & ",'" & sBigo & "'"
         sSQL = sSQL & ", " & dCTAmount
         sSQL = sSQL & ", " & bfree
@@ -1447,9 +1447,9 @@ Public Class CThreadTask
             Dim pname As String
             Dim pnorm As String
             Dim iDelType As Integer
-            Dim pBuyPrice As Double ''재고 변동 수량
-            Dim pRoundArith As Double ''금액
-            Dim BuyAllAmount As Double ''세금
+            Dim dStockQnt As Double ''재고 변동 수량
+            Dim dAmount As Double ''금액
+            Dim dTax As Double ''세금
             Dim dTotSaleBuyPrice As Double
             Dim sSaleCode As String
             Dim sSQL As String
@@ -1490,15 +1490,15 @@ Public Class CThreadTask
                 Select Case sBuySaleGu
                     Case "0"
                         sBuySaleGubun = "sale"
-                        pBuyPrice = (-qnt)
+                        dStockQnt = (-qnt)
                         sMONEY_GU = "1"
                     Case "1"
                         sBuySaleGubun = "buy"
-                        pBuyPrice = qnt
+                        dStockQnt = qnt
                         sMONEY_GU = "0"
                 End Select
 
-                Call GetCalcVat(ccode, pcode, qnt, dPrice, pRoundArith, BuyAllAmount)
+                Call GetCalcVat(ccode, pcode, qnt, dPrice, dAmount, dTax)
                 sSaleCode = sSaleNo(username, sBuySaleGubun)
 
                 sSQL = ""
@@ -1516,10 +1516,10 @@ Public Class CThreadTask
                 sSQL = sSQL & ",'" & CnvSQLData(pnorm) & "'"
                 sSQL = sSQL & "," & qnt     '' 수량
                 sSQL = sSQL & "," & dPrice  '' 단가
-                sSQL = sSQL & "," & pRoundArith '' 금액
-                sSQL = sSQL & "," & BuyAllAmount '' 세금
+                sSQL = sSQL & "," & dAmount '' 금액
+                sSQL = sSQL & "," & dTax '' 세금
                 sSQL = sSQL & ",0 "  '' dc
-                sSQL = sSQL & "," & pRoundArith + BuyAllAmount '' 총금액
+                sSQL = sSQL & "," & dAmount + dTax '' 총금액
                 sSQL = sSQL & ",'" & Format(Now, "yyyy-MM-dd") & "'"  '' 판매일자
                 sSQL = sSQL & ",'" & username & "'" ''담당자
                 sSQL = sSQL & ",'" & username & "'" '' 등록자
@@ -1531,10 +1531,10 @@ Public Class CThreadTask
                 sSQL = sSQL & ", 0"
                 sSQL = sSQL & ",'" & Format(Now, "HHmm") & "'"
                 sSQL = sSQL & " )"
-                dTotSaleBuyPrice = pRoundArith + BuyAllAmount
+                dTotSaleBuyPrice = dAmount + dTax
                 If SQLExecute(sSQL) > 0 Then
                     Call Reprice(ccode, dTotSaleBuyPrice, sMONEY_GU)
-                    Call UpdateStockQty(pcode, Ocode, pBuyPrice, Scode)
+                    Call UpdateStockQty(pcode, Ocode, dStockQnt, Scode)
                 End If
             End If
 
@@ -1770,10 +1770,10 @@ Public Class CThreadTask
 
         Dim sCode2 As String
         Dim sName As String
-        Dim dAmount As Double  '' 할인
+        Dim dDC As Double  '' 할인
         Dim dTax As Double  '' 부과세
         Dim dSale As Double ''  금액
-        Dim dc2 As Double  '' 단가
+        Dim dPrice As Double  '' 단가
         Dim dQnt As Double
         Dim sCcode As String
         Dim sPcode As String
@@ -1784,7 +1784,7 @@ Public Class CThreadTask
         Dim dBox As Double
         Dim sSpecPrice As String
         Dim sPrnBigo As String
-        Dim buy_sprice As Double '' 재고 변동 수량
+        Dim dStockQnt As Double '' 재고 변동 수량
         Dim dTotalSaleAmount As Double
 
         '' 전자서명 관련 2012.06.07 
@@ -1798,22 +1798,22 @@ Public Class CThreadTask
                 Case "0"    '' 매입
                     Gubun = "buy"
                     dQnt = IIf(Trim(sValue(5)) = "", 1, Val(sValue(5)))
-                    buy_sprice = dQnt
+                    dStockQnt = dQnt
                 Case "1"            ''매출
                     Gubun = "sale"
                     dQnt = IIf(Trim(sValue(5)) = "", 1, Val(sValue(5)))
-                    buy_sprice = (-dQnt)
+                    dStockQnt = (-dQnt)
             End Select
 
             sCode2 = sValue(1)
             sName = sValue(2)
             dBox = Val(sValue(3))
             dPic = Val(sValue(4))
-            dc2 = IIf(sValue(6) = "", 0, sValue(6))
+            dPrice = IIf(sValue(6) = "", 0, sValue(6))
             Scode = Val(sValue(7))
             sCcode = sValue(9)  '' 거래처 코드
             sPcode = sValue(10)  '' 상품코드
-            dAmount = Val(sValue(11))
+            dDC = Val(sValue(11))
             sSpecPrice = sValue(13)
             sPrnBigo = IIf(sValue(14) = Nothing, "", sValue(14))
             Sign_nid = 0
@@ -1831,7 +1831,7 @@ Public Class CThreadTask
                 End If
             End If
 
-            GetCalcVat(sCcode, sPcode, dQnt, dc2, dSale, dTax)
+            GetCalcVat(sCcode, sPcode, dQnt, dPrice, dSale, dTax)
 
             sSaleCode = sSaleNo(UserCode, Gubun)
 
@@ -1859,11 +1859,11 @@ Public Class CThreadTask
             sSQL = sSQL & ",'" & CnvSQLData(sCode2) & "'"
             sSQL = sSQL & ",'" & CnvSQLData(sName) & "'"
             sSQL = sSQL & "," & dQnt   '' 수량
-            sSQL = sSQL & "," & dc2 '' 단가
+            sSQL = sSQL & "," & dPrice '' 단가
             sSQL = sSQL & "," & dSale '' 금액
             sSQL = sSQL & "," & dTax '' 세금
-            sSQL = sSQL & "," & dAmount
-            sSQL = sSQL & "," & dSale + dTax - dAmount   '' 총금액
+            sSQL = sSQL & "," & dDC
+            sSQL = sSQL & "," & dSale + dTax - dDC   '' 총금액
             sSQL = sSQL & ",'" & sBuySaleDate & "'"  '' 판매일자
             sSQL = sSQL & ",'" & UserCode & "'" ''담당자
             sSQL = sSQL & ",'" & UserCode & "'" '' 등록자
@@ -1887,7 +1887,7 @@ Public Class CThreadTask
 
             sSQL = sSQL & " )"
 
-            dTotalSaleAmount = dSale + dTax - dAmount
+            dTotalSaleAmount = dSale + dTax - dDC
 
             If SQLExecute(sSQL) > 0 Then
                 InsertDataField = True
@@ -1905,13 +1905,13 @@ Public Class CThreadTask
                     End If
                 End If
                 If bSetProdChekcSkip = False Then
-                    Call UpdateStockQty(sPcode, Ocode, buy_sprice, Scode, True)
+                    Call UpdateStockQty(sPcode, Ocode, dStockQnt, Scode, True)
                 Else
                     Call AutoMakingSetProd_SaveSQL(sBuySaleDate, sPcode, dQnt, Scode, Ocode)
                 End If
 
                 If sSpecPrice = 1 Then
-                    Call SaveSpecPrice(BuySaleGu, sPcode, dc2, sCcode)
+                    Call SaveSpecPrice(BuySaleGu, sPcode, dPrice, sCcode)
                 End If
 
             End If
@@ -2320,17 +2320,17 @@ Public Class CThreadTask
 
     Private Function GetNextSEQFIXPart2(ByVal sTBL As String, ByVal sField As String, ByVal iFieldLen As Integer, ByVal sLeftFixText As String, Optional ByVal sWHERE As String = "") As String
         Dim sRet As String
-        Dim SLen As String
+        Dim sLeftFixLen As String
         Dim bInc As Boolean
-        Dim dIncTemp As String
+        Dim Inc_Len As String
         Dim Inc_No As Long
         Dim sLR As String
         Dim oDR As MySQLDataReader = Nothing
         Dim sSQL As String
 
         sRet = ""
-        SLen = Len(sLeftFixText)
-        dIncTemp = iFieldLen - SLen
+        sLeftFixLen = Len(sLeftFixText)
+        Inc_Len = iFieldLen - sLeftFixLen
         ''일련번호 마지막 값을 가져온다.
 
         sSQL = "SELECT MAX(" & sField & ") FROM " & sTBL
@@ -2343,9 +2343,9 @@ Public Class CThreadTask
         If GetRecordset(oDR, sSQL) = True Then
             oDR.Read()
             If oDR(0).ToString = "" Then
-                sRet = sLeftFixText + Format(1, "0".PadLeft(dIncTemp, "0"c))
+                sRet = sLeftFixText + Format(1, "0".PadLeft(Inc_Len, "0"c))
             Else
-                sLR = Right(Left(oDR(0).ToString, iFieldLen), dIncTemp)
+                sLR = Right(Left(oDR(0).ToString, iFieldLen), Inc_Len)
                 If sLR < "9999" Then
                     bInc = False
                     If Format(Val(sLR), "0000") = sLR Then
@@ -2367,8 +2367,8 @@ Public Class CThreadTask
                     sLR = Inc_No
                 End If
 
-                If Len(sLR) < dIncTemp Then
-                    sLR = Format((0), "0".PadLeft(dIncTemp - Len(sLR), "0"c)) & sLR
+                If Len(sLR) < Inc_Len Then
+                    sLR = Format((0), "0".PadLeft(Inc_Len - Len(sLR), "0"c)) & sLR
                 End If
 
                 sRet = sLeftFixText & sLR
@@ -2444,7 +2444,7 @@ Public Class CThreadTask
         End If
 
         Try
-            If DBInit(m_sDBHost, m_sDBUser, DB_PWD, m_sDBName) = False Then
+            If DBInit(m_sDBHost, m_sDBUser, m_sDBPwd, m_sDBName) = False Then
                 xLog.Save_Log_Exception(Nothing, "[" & clNo & ":" & clSEQ.ToString & "] " & "DB연결실패! " & sSql & " <" & m_sDBName & "/" & m_sDBHost & "/" & m_sDBUser & ">")
                 GetRecordset = False
                 Exit Function
@@ -2520,13 +2520,13 @@ Public Class CThreadTask
     End Function
 
 
-    Private Sub DBTerminate(ByVal m_oConn As Object)
+    Private Sub DBTerminate(ByVal oConn As Object)
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         '  DBTerminate([IN]:Connection Object)
         '
         '  Description : DB Connection Close
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-        CloseObj(m_oConn)
+        CloseObj(oConn)
     End Sub
 
     Private Function SQLExecute(ByRef sSql As String, Optional ByVal bGetLastInsertID As Boolean = False, Optional ByVal oParams As Dictionary(Of String, Object) = Nothing) As Integer
@@ -2534,7 +2534,7 @@ Public Class CThreadTask
         Dim oDR As MySQLDataReader
 
         Try
-            DBInit(m_sDBHost, m_sDBUser, DB_PWD, m_sDBName)
+            DBInit(m_sDBHost, m_sDBUser, m_sDBPwd, m_sDBName)
             oCmd = New MySQLCommand(sSql, m_oConn)
             If oParams IsNot Nothing Then
                 For Each oParam In oParams
