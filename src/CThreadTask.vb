@@ -470,7 +470,7 @@ Public Class CThreadTask
                         iOcode = Val(sField(6).ToString)
                         iScode = Val(sField(7).ToString)
 
-                        If DeletBuySaleList(iBuySaleGu, sTradeNum, dTotalQnt, dTotalMoney, sCcode, sPcode, iOcode, iScode) = True Then
+                        If DeleteBuySaleList(iBuySaleGu, sTradeNum, dTotalQnt, dTotalMoney, sCcode, sPcode, iOcode, iScode) = True Then
                             xLog.Save_Log("025입출삭제", m_sDBName & ";" & sRow & "###")
                             sMsg = "s"
                         Else
@@ -678,7 +678,7 @@ Public Class CThreadTask
         Return sReturn
     End Function
 
-    Private Function DeletBuySaleList(ByVal iBSG As Integer, ByVal sTradeNum As String, ByVal dTotalQnt As Double, ByVal dTotalMoney As Double, ByVal sCcode As String, ByVal sPcode As String, ByVal iOcode As Integer, ByVal iScode As Integer) As Boolean
+    Private Function DeleteBuySaleList(ByVal iBSG As Integer, ByVal sTradeNum As String, ByVal dTotalQnt As Double, ByVal dTotalMoney As Double, ByVal sCcode As String, ByVal sPcode As String, ByVal iOcode As Integer, ByVal iScode As Integer) As Boolean
         ''입력한 건 삭제 및 잔액 수정 iBSG=2 매입, 그 외 매출
         Dim sSQL As String
         Dim sGUBUN As String
@@ -1380,12 +1380,12 @@ Public Class CThreadTask
         End If
         SQLExecute(sUSQL)
     End Sub
-    Private Function sSaleNo(ByVal usercode As String, ByVal TblName As String) As String '' 자동번호생성
+    Private Function CreateNewSaleNo(ByVal usercode As String, ByVal TblName As String) As String '' 자동번호생성
         Dim sAutoNo As String
         sAutoNo = Format(Now, "yyMMdd")
         sAutoNo = GetNextSEQFIXPart2(TblName, "code", 10, sAutoNo)
         sAutoNo = sAutoNo & usercode
-        sSaleNo = sAutoNo
+        CreateNewSaleNo = sAutoNo
     End Function
     Private Function CreateNewDeallistNo(ByVal usercode As String) As String '' 자동번호생성  수주 등록 에 적용
         Dim sAutoNo As String
@@ -1499,7 +1499,7 @@ Public Class CThreadTask
                 End Select
 
                 Call GetCalcVat(ccode, pcode, qnt, dPrice, dAmount, dTax)
-                sSaleCode = sSaleNo(username, sBuySaleGubun)
+                sSaleCode = CreateNewSaleNo(username, sBuySaleGubun)
 
                 sSQL = ""
                 sSQL = sSQL & "INSERT INTO " & sBuySaleGubun
@@ -1833,7 +1833,7 @@ Public Class CThreadTask
 
             GetCalcVat(sCcode, sPcode, dQnt, dPrice, dSale, dTax)
 
-            sSaleCode = sSaleNo(UserCode, Gubun)
+            sSaleCode = CreateNewSaleNo(UserCode, Gubun)
 
             Ocode = Load_OCompany(UserCode)
 
