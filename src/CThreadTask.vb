@@ -48,13 +48,10 @@ Public Class CThreadTask
                 colData = rowData(0).Split(vbTab)
 
                 ULoc = colData(0)
-                sUserCode = ""
                 sUserCode = colData(1)
-                sCmdNum = ""
                 sCmdNum = colData(2)
                 iRow = Val(colData(3)) - 1
 
-                sRow = ""
                 ''처음행은 헤드 이므로 루프 돌지 않는다
                 For i = 1 To rowData.Length - 1
                     If i <> rowData.Length - 1 Then
@@ -238,7 +235,6 @@ Public Class CThreadTask
                         Dim Memo As String
                         Dim dSavePoint As Double
                         Dim dUsePoint As Double
-                        Dim userCode As String
                         Dim sGubunCode As String
                         Dim sGubunName As String
                         Dim iCashType As Integer
@@ -257,15 +253,14 @@ Public Class CThreadTask
                         sGubunName = sField(7)
                         dSavePoint = Val(sField(8))
                         dUsePoint = Val(sField(9))
-                        userCode = sUserCode
 
                         If iCashType = 5 Then ''카드- 카드 수수료 처리루틴 추가 211126
-                            dFee = Val(GetFee(sGubunCode)) ''카드 수수료를 가져온다
+                            dFee = GetFee(sGubunCode) ''카드 수수료를 가져온다
                         End If
 
                         xLog.Save_Log("006입금등록", m_sDBName & ";" & sRow & "###")
 
-                        Call Insert_Reception(nOcode, sCcode, Price, DC, Memo, iCashType, sGubunCode, sGubunName, dSavePoint, dUsePoint, dFee, userCode)
+                        Call Insert_Reception(nOcode, sCcode, Price, DC, Memo, iCashType, sGubunCode, sGubunName, dSavePoint, dUsePoint, dFee, sUserCode)
                         sMsg = "s"
                     Case "007" ''재고실사 
                         Dim sField(6) As String
@@ -578,7 +573,6 @@ Public Class CThreadTask
                             Dim sCcode As String
                             Dim sPcode As String
                             Dim sBigo As String
-                            Dim g_sUsercode As String
 
                             dBoxQnt = Val(sUnit(3).ToString)
                             dPiceQnt = Val(sUnit(4).ToString)
@@ -592,12 +586,11 @@ Public Class CThreadTask
                             sCcode = sUnit(12).ToString
                             sPcode = sUnit(13).ToString
                             sBigo = sUnit(16).ToString
-                            g_sUsercode = sUserCode
 
                             If (sCmdNum = "130") Then
-                                ConsignAddDataEntry(iCulOffice, iCulStore, iIpOffice, iIpStore, sPcode, dBoxQnt, dPiceQnt, dQnt, g_sUsercode, dPrice, sCcode, dFee, sBigo)
+                                ConsignAddDataEntry(iCulOffice, iCulStore, iIpOffice, iIpStore, sPcode, dBoxQnt, dPiceQnt, dQnt, sUserCode, dPrice, sCcode, dFee, sBigo)
                             Else
-                                ConsignSaleDataEntry(iCulOffice, iCulStore, iIpOffice, iIpStore, sPcode, dBoxQnt, dPiceQnt, dQnt, g_sUsercode, dPrice, sCcode, dFee, sBigo)
+                                ConsignSaleDataEntry(iCulOffice, iCulStore, iIpOffice, iIpStore, sPcode, dBoxQnt, dPiceQnt, dQnt, sUserCode, dPrice, sCcode, dFee, sBigo)
                             End If
                             sMsg = "s"
                         Next
@@ -784,8 +777,7 @@ Public Class CThreadTask
                 sSQL = sSQL & " AND ocode = " & iOcode
                 sSQL = sSQL & " AND scode = " & iScode
                 sSQL = sSQL & " AND dealdate = '" & sSdate & "' "
-                If SQLExecute(sSQL) <> 0 Then
-                End If
+                SQLExecute(sSQL)
             End If
         Catch ex As Exception
             xLog.Save_Log_Exception(ex, "[" & clNo & ":" & clSEQ.ToString & "]")
@@ -900,14 +892,11 @@ Public Class CThreadTask
 
     Private Sub ConsignAddDataEntry(ByVal iCulOffice As Integer, ByVal iCulStore As Integer, ByVal iIpOffice As Integer, ByVal iIpStore As Integer, ByVal pcode As String, ByVal pBoxqnt As Double, ByVal pPiceqnt As Double, ByVal pqut As Double, ByVal sUserCode As String, ByVal pPrice As Double, ByVal ccode As String, ByVal pFee As Double, ByVal bigo As String)
         Dim sSQL As String
-        Dim sUNum As String
-
-        sUNum = "invn_move"
 
         Try
 
             sSQL = ""
-            sSQL = sSQL & "INSERT INTO " & sUNum
+            sSQL = sSQL & "INSERT INTO invn_move"
             sSQL = sSQL & " ( ocode_o, ocode_i, scode_o, scode_i, pcode, boxqnt, piceqnt, qnt, price, dealdate, regucode, arrive ,ccode , fee ,prnbigo, dealtime ) "
             sSQL = sSQL & " VALUES ( "
             sSQL = sSQL & " " & iCulOffice
@@ -944,14 +933,11 @@ Public Class CThreadTask
 
     Private Sub ConsignSaleDataEntry(ByVal iCulOffice As Integer, ByVal iCulStore As Integer, ByVal iIpOffice As Integer, ByVal iIpStore As Integer, ByVal pcode As String, ByVal pBoxqnt As Double, ByVal pPiceqnt As Double, ByVal pqut As Double, ByVal sUserCode As String, ByVal pPrice As Double, ByVal ccode As String, ByVal pFee As Double, ByVal bigo As String)
         Dim sSQL As String
-        Dim sUNum As String
-
-        sUNum = "consign_sale"
 
         Try
 
             sSQL = ""
-            sSQL = sSQL & "INSERT INTO " & sUNum
+            sSQL = sSQL & "INSERT INTO consign_sale"
             sSQL = sSQL & " (ocode, ccode, pcode, qnt, price, fee "
             sSQL = sSQL & ", boxqnt, piceqnt, bigo, scode_o, scode_i, dealdate, regucode, dealtime)"
             sSQL = sSQL & " VALUES ( "
@@ -1008,8 +994,7 @@ Public Class CThreadTask
                 sSQL = sSQL & " AND ocode = " & iOcode
                 sSQL = sSQL & " AND scode = " & iScode
                 sSQL = sSQL & " AND dealdate = '" & sSdate & "' "
-                If SQLExecute(sSQL) <> 0 Then
-                End If
+                SQLExecute(sSQL)
             End If
         Catch ex As Exception
             xLog.Save_Log_Exception(ex, "[" & clNo & ":" & clSEQ.ToString & "]")
@@ -1152,7 +1137,7 @@ Public Class CThreadTask
             sSQL = sSQL & ")"
 
             If SQLExecute(sSQL, False, New Dictionary(Of String, Object) From {{"@ccode", cCode}, {"@subcode", sGubunCode}, {"@submemo", sGubunName}, {"@ucode", UserCode}, {"@memo", Memo}}) > 0 Then
-                Price2 = Val(Price) + Val(DC) + dUsePoint
+                Price2 = Price + DC + dUsePoint
                 If Price2 <> 0 Then
                     sSQL = ""
                     sSQL = sSQL & "UPDATE customer SET"
@@ -1278,9 +1263,9 @@ Public Class CThreadTask
             XInt = 10 ^ Factor
         End If
         If x < 0 Then
-            op = Fix(Val(x * XInt - 0.5)) / XInt
+            op = Fix(x * XInt - 0.5) / XInt
         Else
-            op = Fix(Val(x * XInt + 0.5)) / XInt
+            op = Fix(x * XInt + 0.5) / XInt
         End If
         RoundArith = op
     End Function
@@ -1341,9 +1326,7 @@ Public Class CThreadTask
                 SQLExecute(sSQL)
             End If
 
-            If bfree = 0 Then
-                dCTAmount = dCTAmount
-            Else
+            If bfree <> 0 Then
                 dCTAmount = 0
             End If
 
@@ -1639,8 +1622,8 @@ Public Class CThreadTask
                     sSQL_d = sSQL_d & " ("
                     sSQL_d = sSQL_d & " '" & sCODE & "'"
                     sSQL_d = sSQL_d & ", " & oDR(0)
-                    sSQL_d = sSQL_d & ", " & Val(dBuyP)
-                    sSQL_d = sSQL_d & ", " & Val(dSaleP)
+                    sSQL_d = sSQL_d & ", " & dBuyP
+                    sSQL_d = sSQL_d & ", " & dSaleP
                     sSQL_d = sSQL_d & ", ''"
                     sSQL_d = sSQL_d & ", ''"
                     sSQL_d = sSQL_d & " )"
@@ -2587,11 +2570,8 @@ Public Class CThreadTask
     ' 입력한 데이터를 SQL문에 사용 가능하게 변환해 준다.
     ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
     Private Function CnvSQLData(ByVal sData As String) As String
-        Dim sTemp As String
-
         sData = Replace(sData, "'", "''")
-        sTemp = Replace(sData, "\", "\\")
-        CnvSQLData = sTemp
+        CnvSQLData = Replace(sData, "\", "\\")
     End Function
     Private Sub CloseObj(ByVal obj As Object)
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
