@@ -971,7 +971,7 @@ Public Class CThreadTask
         Try
             If sGubun = "1" Then
                 sSQL = ""
-                sSQL = sSQL & "INSERT INTO " & "Consign_chk "
+                sSQL = sSQL & "INSERT INTO Consign_chk "
                 sSQL = sSQL & " ( dealdate, ocode, scode, pcode, qnt, dealtime) "
                 sSQL = sSQL & " VALUES ( "
                 sSQL = sSQL & " '" & sSdate & "' "
@@ -986,7 +986,7 @@ Public Class CThreadTask
                 End If
             Else
                 sSQL = ""
-                sSQL = sSQL & "UPDATE " & "Consign_chk SET "
+                sSQL = sSQL & "UPDATE Consign_chk SET "
                 sSQL = sSQL & " dealdate = '" & sSdate & "' "
                 sSQL = sSQL & ", qnt = " & changeQnt
                 sSQL = sSQL & " WHERE scode = " & iScode
@@ -1015,7 +1015,7 @@ Public Class CThreadTask
         Try
             If Trim(sCompCode) = "" Then
                 ''코드가 없으면 자동생성으로 한다
-                sCompCode = GetNextSEQFIXPart("customer", "code", 6, sCompCode)
+                sCompCode = GetNextSEQFIXPart("customer", "code", CODE_LEN, sCompCode)
             End If
 
             If Trim(sCompCode) = "" Then
@@ -1554,7 +1554,7 @@ Public Class CThreadTask
             ''code 자동생성 루틴
 
             If Trim(sCODE) = "" Then
-                sCODE = GetNextSEQFIXPart("product_m", "code", 6, sCODE)
+                sCODE = GetNextSEQFIXPart("product_m", "code", CODE_LEN, sCODE)
             End If
 
             If Trim(sCODE) = "" Then
@@ -1585,12 +1585,12 @@ Public Class CThreadTask
             sSQL = sSQL & ", " & iInQnt
             sSQL = sSQL & ",'" & sBunru & "'"
             sSQL = sSQL & ",'" & sDan & "'"
-            sSQL = sSQL & ", " & 1
+            sSQL = sSQL & ", 1"
             sSQL = sSQL & ",'" & Format(Now, "yyyy-MM-dd") & "'"
             sSQL = sSQL & ",'" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'"
             sSQL = sSQL & ",'" & sBigo & "'"
             sSQL = sSQL & ",''"
-            sSQL = sSQL & ", " & 1
+            sSQL = sSQL & ", 1"
             sSQL = sSQL & ",''"
             sSQL = sSQL & ",''"
             sSQL = sSQL & ",''"
@@ -1644,7 +1644,7 @@ Public Class CThreadTask
             sSQL = sSQL & ", '" & sCODE & "' AS pcode"
             sSQL = sSQL & ", " & dBuyP & " AS price"
             sSQL = sSQL & ",'0000-00-00'"
-            sSQL = sSQL & ", IF(o.code = " & iOcode & " AND s.code = 1, " & 0 & ", 0) AS qnt"
+            sSQL = sSQL & ", IF(o.code = " & iOcode & " AND s.code = 1, 0, 0) AS qnt"
             sSQL = sSQL & " FROM office AS o, storehouse AS s"
             sSQL = sSQL & " ORDER BY o.code, s.code"
             SQLExecute(sSQL)
@@ -1657,7 +1657,7 @@ Public Class CThreadTask
             sSQL = sSQL & " o.code AS ocode"
             sSQL = sSQL & ", s.code AS scode"
             sSQL = sSQL & ", '" & sCODE & "' AS pcode"
-            sSQL = sSQL & ", IF(o.code = " & iOcode & " AND s.code = 1, " & 0 & ", 0) AS qnt"
+            sSQL = sSQL & ", IF(o.code = " & iOcode & " AND s.code = 1, 0, 0) AS qnt"
             sSQL = sSQL & ",'" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "' AS lastmodify"
             sSQL = sSQL & " FROM office AS o, storehouse AS s"
             sSQL = sSQL & " ORDER BY o.code, s.code"
@@ -1917,7 +1917,7 @@ Public Class CThreadTask
         sSQL = sSQL & " AND ocode = " & OCode
         sSQL = sSQL & " AND scode = " & sCode
         sSQL = sSQL & " AND pcode = '" & PCode & "'"
-        sSQL = sSQL & " AND maketype = " & 3 '' 조합처리 2012.06.30
+        sSQL = sSQL & " AND maketype = 3" '' 조합처리 2012.06.30
         nMakeKey = Val(GetSQLResult(sSQL))
 
         If nMakeKey = 0 Then
@@ -1939,7 +1939,7 @@ Public Class CThreadTask
             sSQL = sSQL & ", 0"
             sSQL = sSQL & ", 0"
             sSQL = sSQL & ", ''"
-            sSQL = sSQL & ", " & 3
+            sSQL = sSQL & ", 3"
             sSQL = sSQL & " )"
             SQLExecute(sSQL, True)
             nMakeKey = m_nLastInsertID
@@ -1998,7 +1998,7 @@ Public Class CThreadTask
         SetProdPrice = 0
         sSQL = ""
         sSQL = sSQL & "SELECT b.pscode, b.qnt, p.name, p.norm, pd.buyprice"
-        sSQL = sSQL & " FROM " & "prodset" & " AS b, product_m AS p, product_d AS pd"
+        sSQL = sSQL & " FROM prodset AS b, product_m AS p, product_d AS pd"
         sSQL = sSQL & " WHERE b.pscode = p.code AND p.code = pd.pcode"
         sSQL = sSQL & " AND pd.ocode = " & OCode
         sSQL = sSQL & " AND b.pcode = '" & PCode & "'"
@@ -2140,10 +2140,10 @@ Public Class CThreadTask
         sSQL = "INSERT INTO ordbook_m"
         sSQL = sSQL & " ( part, route, ordstate, ocode, ccode, orddate, deldate, ordtime, ucode)"
         sSQL = sSQL & " VALUES ("
-        sSQL = sSQL & "" & part
-        sSQL = sSQL & ",  " & 0 & ""
-        sSQL = sSQL & ",  " & 0 & ""
-        sSQL = sSQL & ",  " & ocode & ""
+        sSQL = sSQL & part
+        sSQL = sSQL & ",  0"
+        sSQL = sSQL & ",  0"
+        sSQL = sSQL & ",  " & ocode
         sSQL = sSQL & ", '" & ccode & "' "
         sSQL = sSQL & ", '" & sOrdDate & "' "
         sSQL = sSQL & ", '" & sDelDate & "' "
